@@ -42,8 +42,8 @@ Public MustInherit Class ProgramTest
         Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(ProgramTest).Assembly.Location), "../../../..", relativePath))
     End Function
 
-    Protected Shared Sub RunScript(script As String, arguments As String)
-        Using run = Process.Start(New ProcessStartInfo("bash", """" & script & """ " & arguments) With {.UseShellExecute = False})
+    Protected Shared Sub Run(program As String, arguments As String)
+        Using run = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False})
             run.WaitForExit()
         End Using
     End Sub
@@ -53,7 +53,7 @@ Public MustInherit Class ProgramTest
     ''' program starts it and waits until it has been shown.
     ''' </summary>
     Protected Function StartForm() As MainForm
-        RunScript(RepoFile("stubs/drive-c"), "")
+        Run("bash", """" & RepoFile("stubs/drive-c") & """")
         Dim form As New MainForm
         Dim shown As Boolean
         AddHandler form.status_Label.TextChanged, Sub() StatusTexts.Add(form.status_Label.Text)
