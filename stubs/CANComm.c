@@ -33,11 +33,6 @@ static void node_path(char *buf, size_t size, unsigned char node)
     snprintf(buf, size, "%s/%u", getenv("CANCOMM_NODES"), node);
 }
 
-static void object_path(char *buf, size_t size, unsigned char node, unsigned short index, unsigned char sub)
-{
-    snprintf(buf, size, "%s/%u/%04X-%02X", getenv("CANCOMM_NODES"), node, index, sub);
-}
-
 static short node_answers(unsigned char node)
 {
     char path[4096];
@@ -48,6 +43,18 @@ static short node_answers(unsigned char node)
 static void set_abort(unsigned char *abort_code, unsigned int code)
 {
     for (int i = 0; i < 4; i++) abort_code[i] = (unsigned char)(code >> (8 * i));
+}
+
+/* Opens an object's file for an SDO access; a missing object answers with the SDO abort code. */
+static short open_object(unsigned char node, unsigned short index, unsigned char sub, const char *mode,
+                         unsigned char *abort_code, FILE **f)
+{
+    char path[4096];
+    if (node_answers(node) != R_OK) return R_NO_NODE;
+    snprintf(path, sizeof path, "%s/%u/%04X-%02X", getenv("CANCOMM_NODES"), node, index, sub);
+    *f = fopen(path, mode);
+    set_abort(abort_code, *f == NULL ? SDO_ABORT_OBJECT_MISSING : 0);
+    return *f == NULL ? R_ABORT : R_OK;
 }
 
 short QD_InitBoard(unsigned short *index, unsigned short board_type, unsigned short channel,
@@ -94,37 +101,23 @@ short QD_CreatePDO(unsigned short board_handle, unsigned char node, unsigned cha
 short QD_ReadSDO(unsigned short board_handle, unsigned char node, unsigned char sdo_num, unsigned short index,
                  unsigned char sub, int *number_of_bytes, unsigned char *data, unsigned char *abort_code)
 {
-    char path[4096];
     FILE *f;
+    short result = open_object(node, index, sub, "rb", abort_code, &f);
     *number_of_bytes = 0;
-    if (node_answers(node) != R_OK) return R_NO_NODE;
-    object_path(path, sizeof path, node, index, sub);
-    f = fopen(path, "rb");
-    if (f == NULL) {
-        set_abort(abort_code, SDO_ABORT_OBJECT_MISSING);
-        return R_ABORT;
-    }
+    if (result != R_OK) return result;
     *number_of_bytes = (int)fread(data, 1, SDO_MAX_BYTES, f);
     fclose(f);
-    set_abort(abort_code, 0);
     return R_OK;
 }
 
 short QD_WriteSDO(unsigned short board_handle, unsigned char node, unsigned char sdo_num, unsigned short index,
                   unsigned char sub, int number_of_bytes, const unsigned char *data, unsigned char *abort_code)
 {
-    char path[4096];
     FILE *f;
-    if (node_answers(node) != R_OK) return R_NO_NODE;
-    object_path(path, sizeof path, node, index, sub);
-    f = fopen(path, "wb");
-    if (f == NULL) {
-        set_abort(abort_code, SDO_ABORT_OBJECT_MISSING);
-        return R_ABORT;
-    }
+    short result = open_object(node, index, sub, "wb", abort_code, &f);
+    if (result != R_OK) return result;
     fwrite(data, 1, (size_t)number_of_bytes, f);
     fclose(f);
-    set_abort(abort_code, 0);
     return R_OK;
 }
 
