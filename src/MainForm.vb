@@ -331,6 +331,8 @@ Public Class MainForm
             MsgBox("Failed to locate Versions tool. It should be located at " & SystemPath & "Tools\", vbOKOnly & vbExclamation, "Error")
             ' " " rather than "", because empty arguments keep the old text.
             updateStatusText(" ", " ", False)
+        ElseIf e.Error IsNot Nothing Then
+            updateStatusText("Failed to write the zip file:" & vbCrLf & e.Error.Message, "none", True)
         Else
             updateStatusText("Output written to " & vbCrLf & FileName, "none")
         End If

@@ -22,10 +22,9 @@ Class QdCan
     Private Const CC_SDO_Num As Byte = 1  '//SDO channel number
     Private Shared ThisInstance As QdCan
     ''' <summary>
-    ''' The bounds are inclusive, so node IDs 0 to 64 are valid. Any other ID throws
-    ''' IndexOutOfRangeException in AddNode.
+    ''' The bounds are inclusive, so node IDs 0 to 127, all that CANopen allows, are valid.
     ''' </summary>
-    Dim NodeAdded(64) As Boolean
+    Dim NodeAdded(127) As Boolean
 
     Delegate Sub MyDoEventsDelegate()
     Public MyDoEventsMethod As MyDoEventsDelegate = Nothing
@@ -50,6 +49,7 @@ Class QdCan
         End Get
         Set(value As Integer)
             numAttempts = value
+            If numAttempts < 1 Then numAttempts = 1
         End Set
     End Property
 
@@ -473,7 +473,7 @@ Class QdCan
         Dim numberOfBytes As Integer
         Dim readSuccess As Integer
         ' 256 bytes is the most the driver can return; the Resize below trims the array to the
-        ' count it reports.
+        ' count it reports once a read succeeds.
         Dim sdoData() As Byte = New Byte(255) {}
         Dim sdoCANOpenData() As Byte
         Dim caOpenErr As Integer = 0
@@ -497,7 +497,7 @@ Class QdCan
                 sdoCANOpenData
                 )              'No attempt is made to clean up numberOfBytes by doing bit shift
             caOpenErr = ByteArrayToData(sdoCANOpenData, TCanType.U32)
-            Array.Resize(sdoData, numberOfBytes)
+            If readSuccess = 0 Then Array.Resize(sdoData, numberOfBytes)
 
             If MyDoEventsMethod IsNot Nothing Then MyDoEventsMethod()
             If readSuccess = 0 Then Exit For                    'No error; bail out of fixed N retry loop
@@ -651,7 +651,7 @@ Class QdCan
         If startOffset + typeLengthOffset > sdoData.Length Then
             Throw New CANException(String.Format("GetValueFromDomain returned error: reading past end of data (offset: {0}, length: {1}, source data length: {2})", startOffset, typeLengthOffset, sdoData.Length))
         End If
-        If LengthOfCANType(valType) = 0 Then
+        If LengthOfCANType(valType) = 0 And length > 0 Then
             'Pare down the source data length to (probably) get the right type conversion if you are assuming a length
             ReDim Preserve sdoData(startOffset + typeLengthOffset - 1)
         End If

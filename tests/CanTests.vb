@@ -63,6 +63,8 @@ Public Class CanTests
         Assert.Equal("Name", can.ReadSDO(5, &H3000, 7, TCanType.STR))
         Assert.Equal("Name", can.ReadSDO(5, &H3000, 8, TCanType.STR))
         Assert.Equal(New Byte() {0, 1, 2}, can.ReadSDO(5, &H3000, 9, TCanType.Bin))
+        MakeObject(100, "1008-00", Encoding.UTF8.GetBytes("Far"))
+        Assert.Equal("Far", can.ReadSDO(100, &H1008, 0, TCanType.STR))
     End Sub
 
     <Fact>
@@ -88,10 +90,30 @@ Public Class CanTests
     End Sub
 
     <Fact>
+    Public Sub ReadSdoRetryAfterAnErrorGetsTheWholeValue()
+        Directory.CreateDirectory(Path.Combine(NodesFolder, "5"))
+        Dim can As QdCan = QdCan.Instance
+        Dim calls As Integer
+        ' The hook runs before and after each attempt: the object appears once the first has failed.
+        can.MyDoEventsMethod = Sub()
+                                   calls += 1
+                                   If calls = 2 Then MakeObject(5, "1008-00", Encoding.UTF8.GetBytes("VSM Motor"))
+                               End Sub
+        can.numberOfAttempts = 2
+        Try
+            Assert.Equal("VSM Motor", can.ReadSDO(5, &H1008, 0, TCanType.STR))
+        Finally
+            can.numberOfAttempts = 1
+            can.MyDoEventsMethod = Nothing
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DomainConversionsRejectWrongSizes()
         Dim can As QdCan = QdCan.Instance
         Assert.Equal(CShort(&H302), can.GetValueFromDomain({1, 2, 3}, 1, TCanType.S16))
         Assert.Throws(Of CANException)(Function() can.GetValueFromDomain({1, 2, 3}, 2, TCanType.S16))
+        Assert.Equal("ab", can.GetValueFromDomain(Encoding.UTF8.GetBytes("xab"), 1, TCanType.STR))
         Assert.Equal({1, 2, 3}, can.ConvertDomainToArray(BitConverter.GetBytes(1).Concat(BitConverter.GetBytes(2)).Concat(BitConverter.GetBytes(3)).ToArray, GetType(Integer)))
         Assert.Throws(Of CANException)(Function() can.ConvertDomainToArray(New Byte(9) {}, GetType(Integer)))
     End Sub

@@ -66,6 +66,18 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Public Sub ZipLogsReportsAZipThatFails()
+        MakeFile("C:\QDDynaCool\MultiVu\system.ini")
+        MakeFile("C:\QDDynaCool\Config\system.ini")
+        Dim form As MainForm = StartForm()
+        form.cbIncludeSROMs.Checked = False
+        form.cbIncludeSW.Checked = False
+
+        Assert.StartsWith("Failed to write the zip file:" & vbCrLf, ZipLogs(form))
+        Assert.Equal(Drawing.Color.Red, form.status_Label.ForeColor)
+    End Sub
+
+    <Fact>
     Public Sub HelpOpensBesideTheCursor()
         Dim form As MainForm = StartForm()
         form.ZipLogsHelpToolStripMenuItem.PerformClick()
