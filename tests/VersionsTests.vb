@@ -46,7 +46,7 @@ Public Class VersionsTests
         form.cbIncludeSROMs.Checked = False
         ZipLogs(form)
         Assert.Equal({"Error"}, MessageCaptions)
-        Assert.Empty(Directory.GetFiles("C:\QDLogs\ZipLogs\"))
+        Assert.Empty(Directory.GetFiles(".", "*.zip"))
     End Sub
 
     <Fact>
