@@ -265,22 +265,22 @@ Public Class MainForm
         'Add log files for Heat Capacity, He3Option, DROption, (and thermal transport option?). 
 
         'If Heat Capacity installed then there are files in C:\QDDynaCool\Heat Capacity\*.txt (has some files for logging too....)
-        AddFilesInDirectoryWithExtension(systemPath & "Heat Capacity\LogFiles", "*.txt", zip, "Heat Capacity")
+        AddFilesInDirectoryWithExtension(SystemPath & "Heat Capacity\LogFiles", "*.txt", zip, "Heat Capacity")
 
         '----------------
         'For pind with plug, we want three files in Desktop\TqMag\LogFiles with the date show in the filename + .dat and .txt (RealDAC.dat and other data files are generated when running individual commands, not for populating the puck).
-        AddFilesInDirectoryWithExtension(systemPath & "TqMAG\LogFiles", "*.txt", zip, "TqMag")
-        AddFilesInDirectoryWithExtension(systemPath & "TqMAG\LogFiles", "*.dat", zip, "TqMag")
+        AddFilesInDirectoryWithExtension(SystemPath & "TqMAG\LogFiles", "*.txt", zip, "TqMag")
+        AddFilesInDirectoryWithExtension(SystemPath & "TqMAG\LogFiles", "*.dat", zip, "TqMag")
 
         'If DR Option is installed then there are files in C:\QDDynaCool\DROption\*, 
         'Should collect most recent folder in C:\QDDynaCool\DROption\LogFiles\*.dat (and .txt - the Sumamry.txt), 
-        AddNewestFileInDirectoryWithExtension(systemPath & "DROption\LogFiles", "*.dat", zip, "DROption")
-        AddFilesInDirectoryWithExtension(systemPath & "DROption\LogFiles", "*.txt", zip, "DROption")
+        AddNewestFileInDirectoryWithExtension(SystemPath & "DROption\LogFiles", "*.dat", zip, "DROption")
+        AddFilesInDirectoryWithExtension(SystemPath & "DROption\LogFiles", "*.txt", zip, "DROption")
 
         'If He3Option is installed then there is a file with the date, Eg, 20130222_01.dat in C:\QDDynaCool\He3Option\Test\Log\*.dat
         'also some other files in the same directory.
-        AddNewestFileInDirectoryWithExtension(systemPath & "He3Option\Log", "*.dat", zip, "He3Option")
-        AddFilesInDirectoryWithExtension(systemPath & "He3Option\Log", "*.txt", zip, "He3Option")
+        AddNewestFileInDirectoryWithExtension(SystemPath & "He3Option\Log", "*.dat", zip, "He3Option")
+        AddFilesInDirectoryWithExtension(SystemPath & "He3Option\Log", "*.txt", zip, "He3Option")
 
 
         'Add VSM information
@@ -293,7 +293,7 @@ Public Class MainForm
 
 
         'ThermalTransport. Note: Possibly should only grab files within a certain date range.
-        AddFilesInDirectoryWithExtension(systemPath & "ThermalTransport\LogFiles", "*.txt", zip, "TTO")    'collect files from directory
+        AddFilesInDirectoryWithExtension(SystemPath & "ThermalTransport\LogFiles", "*.txt", zip, "TTO")    'collect files from directory
 
 
         'Add SROM dump
@@ -427,32 +427,32 @@ Public Class MainForm
         ' unchanged.
         Select Case selectedSystem
             Case systemTypes.MPMS3.ToString
-                systemPath = "C:\QDSquidVSM\"
-                systemName = "MPMS3"
-                VSMDirectoryPath = systemPath & "SVSM\"
-                zipFilePrefix = "MPMS3"
+                SystemPath = "C:\QDSquidVSM\"
+                SystemName = "MPMS3"
+                VSMDirectoryPath = SystemPath & "SVSM\"
+                ZipFilePrefix = "MPMS3"
 
             Case systemTypes.DynaCool.ToString
-                systemPath = "C:\QDDynaCool\"
-                systemName = "DynaCool"
-                VSMDirectoryPath = systemPath & "VSM\"
-                zipFilePrefix = "DC"
+                SystemPath = "C:\QDDynaCool\"
+                SystemName = "DynaCool"
+                VSMDirectoryPath = SystemPath & "VSM\"
+                ZipFilePrefix = "DC"
 
             Case systemTypes.VersaLab.ToString
-                systemPath = "C:\QDVersaLab\"
-                systemName = "VersaLab"
-                VSMDirectoryPath = systemPath & "VSM\"
-                zipFilePrefix = "VL"
+                SystemPath = "C:\QDVersaLab\"
+                SystemName = "VersaLab"
+                VSMDirectoryPath = SystemPath & "VSM\"
+                ZipFilePrefix = "VL"
 
             Case systemTypes.PPMS.ToString
-                systemPath = "C:\QDPPMS\"
-                systemName = "PPMS"
-                VSMDirectoryPath = systemPath & "VSM\"
-                zipFilePrefix = "PPMS"
+                SystemPath = "C:\QDPPMS\"
+                SystemName = "PPMS"
+                VSMDirectoryPath = SystemPath & "VSM\"
+                ZipFilePrefix = "PPMS"
 
         End Select
 
-        lblDescription.Text = String.Format("Collect {0} log files, software versions, module information, and module SROMs into a zip archive to send to PelroZo service.", systemName)
+        lblDescription.Text = String.Format("Collect {0} log files, software versions, module information, and module SROMs into a zip archive to send to PelroZo service.", SystemName)
     End Sub
 #End Region
 End Class
