@@ -412,7 +412,7 @@ Public Class MainForm
                 ' Module options (type Long):
                 ' GMR head option (type Long):
                 updateStatusText("", "Reading SROM from node " & t & "...")
-                Dim printStatus As CanModule.status = framework_can_module.printToDirectory(tmpSROMDir)
+                framework_can_module.printToDirectory(tmpSROMDir)
 
                 updateStatusText("", "SROM read from node " & t & ".")
             End If

@@ -76,19 +76,18 @@ Class QdCan
     ''' <returns>True if successful, False if unsucessful</returns>
     ''' <remarks></remarks>
     Protected Function InitializeCan() As Boolean         ' Initialize the can card
-        Dim thisObj As QdCan = Me
         Try
             Dim ret As Short
             Dim index As UInt16
-            index = thisObj.BrdHandle
+            index = BrdHandle
             ret = CANCOMM.QD_InitBoard(index, 0, 0, 0, 0)
             ' The value left in index after the call becomes the handle that every later
             ' driver call uses.
-            thisObj.BrdHandle = index
+            BrdHandle = index
             If (ret <> 0) Then
                 Return False
             End If
-            CANCOMM.QD_InitInterface(thisObj.BrdHandle, 0, 0)
+            CANCOMM.QD_InitInterface(BrdHandle, 0, 0)
             Return True
         Catch ex As DllNotFoundException
             Return False
@@ -289,7 +288,7 @@ Class QdCan
                 'There does not appear to be a clean way to directly swap between Int8 and uInt8 types in .NET
                 'uInt16 and Int16 just take 2 bytes - BitConverter only offers Int16 directly, so
                 'others are constructed from that.
-                Case TCanType.S8 : Return CShort(BitConverter.ToInt16(BitConverter.GetBytes(CInt(sdoData(0)) << 8), 0) >> 8)
+                Case TCanType.S8 : Return BitConverter.ToInt16(BitConverter.GetBytes(CInt(sdoData(0)) << 8), 0) >> 8
                 Case TCanType.U8 : Return sdoData(0)
                 Case TCanType.S16 : Return BitConverter.ToInt16(sdoData, 0)
                 ' The hex round trip reinterprets the signed bits as unsigned. Bytes FF FF
@@ -615,19 +614,19 @@ Class QdCan
         Dim err As Short
         Dim emcyData(255) As Byte
         Dim dlc As UInt16
-        Dim zero As Byte
+        Dim errorRegister As Byte
 
-        err = CANCOMM.QD_GetEmergencyObj(BrdHandle, emcy.NodeID, dlc, zero, emcyData)
+        err = CANCOMM.QD_GetEmergencyObj(BrdHandle, emcy.NodeID, dlc, errorRegister, emcyData)
         ' The timestamp is read from the driver after the call, even when err is nonzero.
         emcy.TimeStamp = CANCOMM.QD_TimeStamp()
         If err = 0 Then
             ' A zero value means an add-node event rather than an emergency. Resetting emcy
             ' discards the node ID and timestamp set above.
-            If zero = 0 Then
+            If errorRegister = 0 Then
                 'This is an add node event, implies the node is active
                 emcy = Nothing
             Else
-                EmergencyReader.ParseEmergency(emcy.NodeID, zero, emcyData, False, emcy)
+                EmergencyReader.ParseEmergency(emcy.NodeID, errorRegister, emcyData, False, emcy)
                 emcy.Source = "E"
             End If
         End If
